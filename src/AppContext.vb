@@ -81,7 +81,7 @@ Public Class AppContext
                 ' Loop to receive all the data sent by the client.
                 i = stream.Read(bytes, 0, bytes.Length)
                 While (i <> 0)
-                    data = Encoding.UTF8.GetString(bytes, 0, i)
+                    data &= Encoding.UTF8.GetString(bytes, 0, i)
 
                     i = stream.Read(bytes, 0, bytes.Length)
                 End While
