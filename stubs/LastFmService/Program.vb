@@ -13,17 +13,21 @@ Module Program
     ' Session key -> user name.
     Private ReadOnly sessions As New Dictionary(Of String, String)
     Private dataFolder As String
+    Private sessionsFile As String
+    Private Const MissingParameter As String = "Invalid parameters - Your request is missing a required parameter"
 
     Sub Main(args As String())
         dataFolder = args(1)
         Directory.CreateDirectory(dataFolder)
+        sessionsFile = Path.Combine(dataFolder, "sessions")
         For Each account In args.Skip(2)
             Dim parts = account.Split({":"c}, 2)
             accounts(parts(0)) = parts(1)
         Next
-        If File.Exists(Path.Combine(dataFolder, "sessions")) Then
-            For Each line In File.ReadAllLines(Path.Combine(dataFolder, "sessions"))
-                sessions(line.Split(" "c)(0)) = line.Split(" "c)(1)
+        If File.Exists(sessionsFile) Then
+            For Each line In File.ReadAllLines(sessionsFile)
+                Dim parts = line.Split(" "c)
+                sessions(parts(0)) = parts(1)
             Next
         End If
 
@@ -59,7 +63,7 @@ Module Program
         Select Case form("method")
             Case "auth.getMobileSession"
                 If String.IsNullOrEmpty(form("username")) OrElse String.IsNullOrEmpty(form("password")) Then
-                    Return Failed(6, "Invalid parameters - Your request is missing a required parameter")
+                    Return Failed(6, MissingParameter)
                 End If
                 Dim password As String = Nothing
                 If Not accounts.TryGetValue(form("username"), password) OrElse password <> form("password") Then
@@ -67,14 +71,14 @@ Module Program
                 End If
                 Dim key = Guid.NewGuid().ToString("N")
                 sessions(key) = form("username")
-                File.AppendAllText(Path.Combine(dataFolder, "sessions"), key & " " & form("username") & Environment.NewLine)
+                File.AppendAllText(sessionsFile, key & " " & form("username") & Environment.NewLine)
                 Return "<lfm status=""ok""><session><name>" & SecurityElement.Escape(form("username")) & "</name><key>" & key & "</key><subscriber>0</subscriber></session></lfm>"
             Case "track.updateNowPlaying", "track.scrobble"
                 If form("sk") Is Nothing OrElse Not sessions.TryGetValue(form("sk"), user) Then
                     Return Failed(9, "Invalid session key - Please re-authenticate")
                 End If
                 If String.IsNullOrEmpty(form("artist")) OrElse String.IsNullOrEmpty(form("track")) Then
-                    Return Failed(6, "Invalid parameters - Your request is missing a required parameter")
+                    Return Failed(6, MissingParameter)
                 End If
                 Dim line = String.Join(" | ", form("method"), user, form("artist"), form("track"), form("album"), form("duration"), form("timestamp"))
                 Console.WriteLine(line)
