@@ -63,11 +63,12 @@ Public Class AppContext
     End Sub
 
     Private Sub Accept()
+        Dim client As TcpClient = Nothing
         Try
             ' Checking Pending keeps AcceptTcpClient from blocking. The Windows Forms timer ticks
             ' on the UI thread, so a blocking accept would freeze the tray menu.
             If server.Pending Then
-                Dim client As TcpClient = server.AcceptTcpClient()
+                client = server.AcceptTcpClient()
 
                 ' Cleared so text from an earlier connection is never passed on. If the client
                 ' sends nothing, data stays Nothing.
@@ -93,6 +94,9 @@ Public Class AppContext
                 Scrobbling.StartScrobblingProcedure(data)
             End If
         Catch e As SocketException
+        Catch e As IO.IOException
+            ' A connection reset by the plugin fails the read; it is closed and the tick goes on.
+            client.Close()
         End Try
     End Sub
 

@@ -57,6 +57,13 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub AnnouncesTracksOfThirtySecondsWithArtistAndTitle()
+        ' A connection that the plug-in resets before its message is read leaves the program running.
+        Dim reset As New Net.Sockets.TcpClient("127.0.0.1", 13001)
+        reset.GetStream().Write({65}, 0, 1)
+        reset.Client.LingerState = New Net.Sockets.LingerOption(True, 0)
+        reset.Client.Close()
+        Thread.Sleep(1000)
+        Assert.False(running.Program.HasExited)
         ' The album makes the message longer than one read of the program's 1025-byte buffer.
         RunningProgram.Send("yxQFz|60000|Announced|Artist|" & New String("L"c, 1100) & "|1")
         Assert.True(running.WaitFor(Call_("track.updateNowPlaying", "Announced"), 10))
