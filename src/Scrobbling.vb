@@ -69,9 +69,10 @@ Friend NotInheritable Class Scrobbling
             ' swaps CurrentTrack while it works and restores it afterwards.
             ScrobbleCachedTracks()
             CurrentTrack = GetTrackInformation(data)
-            ' Tracks under 30 seconds, or without artist or title, are neither announced nor have
-            ' their counters reset.
+            ' Tracks under 30 seconds, or without artist or title, are not announced, and are marked
+            ' as scrobbled so the timer never sends them.
             If CurrentTrack.Duration < TimeSpan.FromSeconds(30) OrElse Not ValidateTrack(CurrentTrack) Then
+                SongScrobbled = True
                 Exit Sub
             End If
             SongScrobbled = False

@@ -67,9 +67,10 @@ Public Class ProgramTests
         ' The album makes the message longer than one read of the program's 1025-byte buffer.
         RunningProgram.Send("yxQFz|60000|Announced|Artist|" & New String("L"c, 1100) & "|1")
         Assert.True(running.WaitFor(Call_("track.updateNowPlaying", "Announced"), 10))
-        RunningProgram.Send("yxQFz|29000|Too Short|Artist|Album|2")
+        ' Neither is scrobbled either, though the time played of the track before counts past half.
         RunningProgram.Send("yxQFz|60000|No Artist||Album|3")
-        Thread.Sleep(3000)
+        RunningProgram.Send("yxQFz|29000|Too Short|Artist|Album|2")
+        Thread.Sleep(17000)
         RunningProgram.Send("tqvLq|Stopped")
         Assert.DoesNotContain(running.Calls(), Function(line) line.Contains("Too Short") OrElse line.Contains("No Artist"))
     End Sub
