@@ -134,7 +134,7 @@ Friend NotInheritable Class Scrobbling
                         Dim dr As DialogResult = Form.ShowDialog()
 
                         If dr = DialogResult.Cancel Then
-                            Application.Exit()
+                            Environment.Exit(0)
                         End If
 
                         sessionKey = scrobbler.GetMobileSession(New Lpfm.LastFmScrobbler.UserCredentials() With {

@@ -37,6 +37,17 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub CancelInTheLoginDialogAtStartEndsTheProgram()
+        Dim folder = Path.Combine(TestHome.Folder, "without-key")
+        Directory.CreateDirectory(folder)
+        Using program = RunningProgram.Start(Path.Combine(RunningProgram.BinFolder, "JustScrobble.exe"), "", folder)
+            RunningProgram.Xdotool("search --sync --name ""^Cancel$"" mousemove --window %1 5 5 sleep 0.5 click 1")
+            Assert.True(program.WaitForExit(10000))
+            Assert.Equal(0, program.ExitCode)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StartWithWindowsTogglesTheRunValue()
         Dim values = Path.Combine(TestHome.Folder, TestHome.RunKeyFolder, "values.xml")
         Dim written = Function() File.Exists(values) AndAlso File.ReadAllText(values).Contains("""JustScrobble""")

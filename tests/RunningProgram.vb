@@ -55,9 +55,10 @@ Public Class RunningProgram
         Loop
     End Sub
 
-    Public Shared Function Start(exe As String, arguments As String) As Process
+    Public Shared Function Start(exe As String, arguments As String, Optional dataFolder As String = Nothing) As Process
         Dim info As New ProcessStartInfo("mono", exe & " " & arguments) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
+        If dataFolder IsNot Nothing Then info.EnvironmentVariables("XDG_DATA_HOME") = dataFolder
         Return Process.Start(info)
     End Function
 
