@@ -79,9 +79,10 @@ Friend NotInheritable Class Scrobbling
             Try
                 _scrobbler.NowPlaying(CurrentTrack)
             Catch ex As Lpfm.LastFmScrobbler.Api.LastFmApiException
-                ' Error code 9 makes Authenticate build a new scrobbler from the stored or newly
-                ' requested key.
+                ' Error code 9: the stored key is cleared, so Authenticate asks for credentials and
+                ' builds a new scrobbler from the newly requested key.
                 If ex.Message.Contains("Error code = 9") Then
+                    SessionKeyHandling.StoreSessionKey(String.Empty)
                     Authenticate()
                 End If
             Catch ex As InvalidOperationException
@@ -230,6 +231,7 @@ Friend NotInheritable Class Scrobbling
             SongScrobbled = True
         Catch ex As Lpfm.LastFmScrobbler.Api.LastFmApiException
             If ex.Message.Contains("Error code = 9") Then
+                SessionKeyHandling.StoreSessionKey(String.Empty)
                 Authenticate()
                 Return False
                 'Try it again in the next iteration of the timer.

@@ -48,6 +48,21 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub AsksForANewKeyWhenLastFmRefusesTheStoredOne()
+        running.StopStandIn()
+        File.Delete(Path.Combine(TestHome.Folder, "lastfm", "sessions"))
+        running.StartStandIn()
+        RunningProgram.Send("yxQFz|30000|Relogin|Artist|Album|1")
+        RunningProgram.Xdotool("search --sync --name ""^Login to last.fm$"" mousemove --window %1 20 20 sleep 0.5 type tester")
+        RunningProgram.Xdotool("key Tab sleep 0.3 type pw")
+        RunningProgram.Xdotool("key Return")
+        Assert.True(running.WaitFor(Call_("track.scrobble", "Relogin"), 30))
+        RunningProgram.Send("tqvLq|Stopped")
+        Assert.NotEqual(running.SessionKey, SessionKeyHandling.GetStoredSessionKey())
+        running.SessionKey = SessionKeyHandling.GetStoredSessionKey()
+    End Sub
+
+    <Fact>
     Public Sub StartWithWindowsTogglesTheRunValue()
         Dim values = Path.Combine(TestHome.Folder, TestHome.RunKeyFolder, "values.xml")
         Dim written = Function() File.Exists(values) AndAlso File.ReadAllText(values).Contains("""JustScrobble""")

@@ -16,7 +16,7 @@ Public Class RunningProgram
     Private standIn As Process
     Private ReadOnly trayer As Process = Process.Start("trayer", "--edge top --align right --widthtype request --height 24")
     Public Program As Process
-    Public ReadOnly SessionKey As String
+    Public SessionKey As String
     Public ReadOnly CachePath As String = Path.Combine(TestHome.Folder, "data", "JustScrobble", "Cache")
 
     Public Sub New()
@@ -32,13 +32,16 @@ Public Class RunningProgram
 
     Public Sub StartStandIn()
         standIn = Start(Path.Combine(BinFolder, "LastFmService.exe"), ApiUrl & " " & Path.Combine(TestHome.Folder, "lastfm") & " tester:pw")
+        ' Lines of an earlier stand-in stay, so this one's start is told by its own output.
+        Dim listening As New ManualResetEventSlim()
         AddHandler standIn.OutputDataReceived, Sub(sender, e)
                                                    SyncLock lines
                                                        If e.Data IsNot Nothing Then lines.Add(e.Data)
                                                    End SyncLock
+                                                   If e.Data?.StartsWith("Last.fm stand-in listening") Then listening.Set()
                                                End Sub
         standIn.BeginOutputReadLine()
-        Assert.True(WaitFor(Function(line) line.StartsWith("Last.fm stand-in listening"), 20))
+        Assert.True(listening.Wait(20000))
     End Sub
 
     Public Sub StopStandIn()
