@@ -58,8 +58,9 @@ Public Class ProgramTests
         RunningProgram.Xdotool("key Return")
         Assert.True(running.WaitFor(Call_("track.scrobble", "Relogin"), 30))
         RunningProgram.Send("tqvLq|Stopped")
-        Assert.NotEqual(running.SessionKey, SessionKeyHandling.GetStoredSessionKey())
-        running.SessionKey = SessionKeyHandling.GetStoredSessionKey()
+        Dim renewedKey = SessionKeyHandling.GetStoredSessionKey()
+        Assert.NotEqual(running.SessionKey, renewedKey)
+        running.SessionKey = renewedKey
     End Sub
 
     <Fact>
