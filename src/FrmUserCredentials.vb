@@ -7,7 +7,7 @@ Public Class FrmUserCredentials
     ''' <summary>
     ''' OK is enabled only when both username and password are non-empty.
     ''' </summary>
-    Private Sub currencyTextBox_TextChanged(sender As System.Object, e As System.EventArgs) Handles TxtUsername.TextChanged, TxtPassword.TextChanged
+    Private Sub TextBox_TextChanged(sender As System.Object, e As System.EventArgs) Handles TxtUsername.TextChanged, TxtPassword.TextChanged
         If TxtUsername.Text = String.Empty OrElse TxtPassword.Text = String.Empty Then
             BtnOK.Enabled = False
         Else
