@@ -111,7 +111,7 @@ Public Class AppContext
         TrayIcon.Visible = True
     End Sub
 
-    Private Sub ExitToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MnuExit.Click
+    Private Sub MnuExit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MnuExit.Click
         StopServer()
         TrayIcon.Visible = False
         Application.Exit()
