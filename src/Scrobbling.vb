@@ -98,7 +98,7 @@ Friend NotInheritable Class Scrobbling
         ElseIf (data = "4xt3d|Paused") Then
             paused = True
             ScrobbleTimer.Stop()
-        ElseIf IsOtherValidMessage(data) Then
+        ElseIf IsStopMessage(data) Then
             ScrobbleTimer.Stop()
             playedTimeMilliseconds = 0
             AppContext.SwitchToGreyScaleIcon()
@@ -106,7 +106,7 @@ Friend NotInheritable Class Scrobbling
 
     End Sub
 
-    Private Shared Function IsOtherValidMessage(data As String) As Boolean
+    Private Shared Function IsStopMessage(data As String) As Boolean
 
         Return data = "tqvLq|Stopped" OrElse data = "IKmf7|WinampQuit"
 
